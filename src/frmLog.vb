@@ -12,3 +12,5 @@ Public Class frmLog
     End Sub
 
 End Class
+
+Delegate Sub VoidCallback()

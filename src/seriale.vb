@@ -345,7 +345,11 @@ Public Class Seriale
 
     Public Shared Function EReadPort(ByRef ReadString As String) As Integer
         ' Returns whatever is already buffered without waiting, and may be empty.
-        ReadString = _port.ReadExisting()
+        ' Mono's ReadExisting waits ReadTimeout and throws when nothing is buffered, so not then.
+        ReadString = ""
+        If _port.BytesToRead > 0 Then
+            ReadString = _port.ReadExisting()
+        End If
         If ReadString.Length > 0 Then
             AddLogMessage("port Read:" & ReadString)
         End If
@@ -397,6 +401,14 @@ Public Class Seriale
 
     End Function
 
+
+    ''' <summary>
+    ''' Switches the log window on (non-zero) or off (0).
+    ''' </summary>
+    Public Shared Function EEnableLog(ByVal enable As Integer) As Integer
+        _logEnabled = (enable <> 0)
+        Return 0
+    End Function
 
     ''' <summary>
     ''' Logging happens only when _logEnabled is set. The window is recreated if the user has closed
