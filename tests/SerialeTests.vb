@@ -10,10 +10,10 @@ Public Class SerialeTests
 
     ' A stray byte, four FF, a delimiter with bit 7 clear, three address bytes, a command, a
     ' length of 2, two data bytes and a check byte.
-    Private Shared ReadOnly ShortFrame() As Byte = {&H55, &HFF, &HFF, &HFF, &HFF, &H2, &H80, &H1, &H2, &H0, &H2, &H10, &H20, &H33}
+    Private Shared ReadOnly ShortAddressFrame() As Byte = {&H55, &HFF, &HFF, &HFF, &HFF, &H2, &H80, &H1, &H2, &H0, &H2, &H10, &H20, &H33}
     ' Four FF, a delimiter with bit 7 set, five address bytes, a command, a length of 1, one data
     ' byte and a check byte. Read with three address bytes, its length would be &H20.
-    Private Shared ReadOnly LongFrame() As Byte = {&HFF, &HFF, &HFF, &HFF, &H82, &H80, &H1, &H2, &H3, &H20, &H0, &H1, &H10, &H44}
+    Private Shared ReadOnly LongAddressFrame() As Byte = {&HFF, &HFF, &HFF, &HFF, &H82, &H80, &H1, &H2, &H3, &H20, &H0, &H1, &H10, &H44}
 
     Private Delegate Function SendReceive(ByVal txBufPtr As IntPtr, ByVal lentxBuf As Byte, ByVal rxBufPtr As IntPtr, ByRef lenrxBuf As Integer, ByVal maxlenrxBuf As Integer) As Integer
 
@@ -42,8 +42,8 @@ Public Class SerialeTests
         Dim reply() As Byte = Nothing
         Dim elapsed As Long
         Assert.Equal(0, Seriale.ESetupPort(Loopback))
-        Assert.Equal(0, Exchange(AddressOf Seriale.ESendReceiveCom, ShortFrame, reply, elapsed))
-        Assert.Equal(ShortFrame, reply)
+        Assert.Equal(0, Exchange(AddressOf Seriale.ESendReceiveCom, ShortAddressFrame, reply, elapsed))
+        Assert.Equal(ShortAddressFrame, reply)
         Assert.True(elapsed < 100, "the frame was not recognised before the 100 ms budget: " & elapsed)
     End Sub
 
@@ -52,11 +52,11 @@ Public Class SerialeTests
         Dim reply() As Byte = Nothing
         Dim elapsed As Long
         Assert.Equal(0, Seriale.ESetupPort(Loopback))
-        Assert.Equal(0, Exchange(AddressOf Seriale.ESendReceiveCom, LongFrame, reply, elapsed))
-        Assert.Equal(LongFrame, reply)
+        Assert.Equal(0, Exchange(AddressOf Seriale.ESendReceiveCom, LongAddressFrame, reply, elapsed))
+        Assert.Equal(LongAddressFrame, reply)
         Assert.True(elapsed < 100, "the long-address frame was not recognised: " & elapsed)
 
-        Dim cut = ShortFrame.Take(ShortFrame.Length - 1).ToArray()
+        Dim cut = ShortAddressFrame.Take(ShortAddressFrame.Length - 1).ToArray()
         Assert.Equal(0, Exchange(AddressOf Seriale.ESendReceiveCom, cut, reply, elapsed))
         Assert.Equal(cut, reply)
         Assert.True(elapsed >= 100, "a frame cut short was taken as complete: " & elapsed)
@@ -74,8 +74,8 @@ Public Class SerialeTests
     Public Sub SendReceiveComHartGivesBackAWholeFrame()
         Dim reply() As Byte = Nothing
         Assert.Equal(0, Seriale.ESetupPortHart(Loopback))
-        Assert.Equal(0, Exchange(AddressOf Seriale.ESendReceiveComHart, ShortFrame, reply))
-        Assert.Equal(ShortFrame, reply)
+        Assert.Equal(0, Exchange(AddressOf Seriale.ESendReceiveComHart, ShortAddressFrame, reply))
+        Assert.Equal(ShortAddressFrame, reply)
     End Sub
 
     <Fact>
@@ -99,7 +99,7 @@ Public Class SerialeTests
         Dim reply() As Byte = Nothing
         Assert.Equal(0, Seriale.ESetupPort(Loopback))
         Assert.Equal(0, Seriale.ClosePort())
-        Assert.Equal(1, Exchange(AddressOf Seriale.ESendReceiveCom, ShortFrame, reply))
+        Assert.Equal(1, Exchange(AddressOf Seriale.ESendReceiveCom, ShortAddressFrame, reply))
     End Sub
 
     <Fact>
