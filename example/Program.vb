@@ -9,8 +9,8 @@ Module Program
         Seriale.ESetupPortQT3(nport)
         Console.WriteLine("ESendReceiveQT3: " & Seriale.ESendReceiveQT3("$HELLO#", reply) & " " & reply)
 
-        ' Four FF, a delimiter, three address bytes, a command, a length of 0 and a check byte.
-        Dim frame() As Byte = {&HFF, &HFF, &HFF, &HFF, &H2, &H80, &H1, &H2, &H0, &H0, &H81}
+        ' Four FF, a delimiter, one address byte, a command, a length of 0 and a check byte.
+        Dim frame() As Byte = {&HFF, &HFF, &HFF, &HFF, &H2, &H80, &H0, &H0, &H82}
         Dim rxBuf(255) As Byte
         Dim lenrxBuf As Integer
         Dim txHandle = GCHandle.Alloc(frame, GCHandleType.Pinned)

@@ -86,7 +86,7 @@ Public Class Seriale
             Return 0
         Catch ex As Exception
             _port.PortName = "COM" & nport.ToString
-            _port.BaudRate = 64
+            _port.BaudRate = 1200
             _port.StopBits = IO.Ports.StopBits.One
             _port.Parity = IO.Ports.Parity.Odd
             _port.ReadBufferSize = 8192
@@ -98,7 +98,12 @@ Public Class Seriale
             _timeOut2 = 200
             _port.ReadTimeout = _timeOut2
             _port.WriteTimeout = 1000
-            _port.Open()
+            Try
+                _port.Open()
+            Catch ex2 As Exception
+                MsgBox(ex2.Message)
+                Return -1
+            End Try
             Return 0
         End Try
     End Function
@@ -138,7 +143,7 @@ Public Class Seriale
             found = False
             While (bytespos < maxlenrxBuf And Not found And ms < _timeOut1)
                 Dim nByte As Integer = _port.BytesToRead
-                If nByte > 0 And nByte + bytespos < maxlenrxBuf Then
+                If nByte > 0 And nByte + bytespos <= maxlenrxBuf Then
                     bytesread = _port.Read(rxBuf, posaddr, nByte)
                     bytespos = bytespos + bytesread
                     posaddr = bytespos
@@ -182,10 +187,10 @@ Public Class Seriale
             If lentxBuf > 0 Then
                 ' RTS is held high while the request goes out and for 200 ms after Write returns.
                 ' At 1200 baud with 11-bit frames, one byte takes about 9.2 ms, so 200 ms covers
-                ' about 21 bytes.
+                ' about 21 bytes, and longer requests get 10 ms a byte.
                 _port.RtsEnable = True
                 _port.Write(txBuf, 0, lentxBuf)
-                System.Threading.Thread.Sleep(200)
+                System.Threading.Thread.Sleep(Math.Max(200, lentxBuf * 10))
                 _port.RtsEnable = False
             End If
             posaddr = 0
@@ -199,9 +204,9 @@ Public Class Seriale
             ' ms. A timeout still returns 0, so callers must check lenrxBuf.
             While (bytespos < maxlenrxBuf And Not found And ms < _timeOut1)
                 Dim nByte As Integer = _port.BytesToRead
-                ' A chunk is read only if all of it fits below maxlenrxBuf. Otherwise it stays
+                ' A chunk is read only if all of it fits within maxlenrxBuf. Otherwise it stays
                 ' pending until the timeout.
-                If nByte > 0 And nByte + bytespos < maxlenrxBuf Then
+                If nByte > 0 And nByte + bytespos <= maxlenrxBuf Then
                     bytesread = _port.Read(rxBuf, posaddr, nByte)
                     bytespos = bytespos + bytesread
                     posaddr = bytespos
@@ -254,13 +259,13 @@ Public Class Seriale
             Return False
         End If
         Dim addrSize As Integer = 0
-        ' Bit 7 of the first byte after the FF run selects a 5-byte address; otherwise 3 is used.
+        ' Bit 7 of the first byte after the FF run selects a 5-byte address; otherwise 1 is used.
         f = rbuf(i)
         If (f And &H80) = &H80 Then
             'long frame addresses
             addrSize = 5
         Else
-            addrSize = 3
+            addrSize = 1
         End If
         i = i + addrSize + 1
         If l <= i Then
@@ -272,7 +277,7 @@ Public Class Seriale
             Return False
         End If
         ' The byte at delimiter + addrSize + 2 is a length. With four FF bytes, a delimiter at 4
-        ' with bit 7 clear and a length of 2 at 9, mfl is 12, so at least 13 bytes are needed.
+        ' with bit 7 clear and a length of 2 at 7, mfl is 10, so at least 11 bytes are needed.
         addrByte = rbuf(i)
         mfl = i + addrByte + 1
         If l <= mfl Then
@@ -317,9 +322,13 @@ Public Class Seriale
 
         found = False
         While (Not found)
-            ' ReadByte waits at most ReadTimeout (_timeOut2) and throws if nothing arrives. The
-            ' elapsed time is checked only after a byte is received.
-            ReadByte = Chr(_port.ReadByte())
+            ' ReadByte waits at most ReadTimeout (_timeOut2) and throws if nothing arrives, which
+            ' counts as no byte. The elapsed time is checked after each wait.
+            Try
+                ReadByte = Chr(_port.ReadByte())
+            Catch ex As TimeoutException
+                ReadByte = ""
+            End Try
             found = (ReadByte = "$")
             ms = stopwatch.ElapsedMilliseconds
             If (ms > _timeOut1) Then
@@ -330,7 +339,11 @@ Public Class Seriale
         ReadString = "$"
         found = False
         While (Not found)
-            ReadByte = Chr(_port.ReadByte())
+            Try
+                ReadByte = Chr(_port.ReadByte())
+            Catch ex As TimeoutException
+                ReadByte = ""
+            End Try
             ReadString = ReadString & ReadByte
             found = (ReadByte = "#")
             ms = stopwatch.ElapsedMilliseconds
@@ -378,10 +391,9 @@ Public Class Seriale
             For Each s In My.Computer.Ports.SerialPortNames
                 If s.StartsWith("COM") Then
                     ' "COM12" splits on 'M' into "CO" and "12". The second part must fit in a
-                    ' Byte.
+                    ' Byte, or the port is left out.
                     ar = s.Split(arSep, 5, StringSplitOptions.RemoveEmptyEntries)
-                    If ar.Length > 1 Then
-                        portnum(numport) = Convert.ToByte(ar(1))
+                    If ar.Length > 1 AndAlso Byte.TryParse(ar(1), portnum(numport)) Then
                         numport = numport + 1
                         If numport > 100 Then
                             Exit For
