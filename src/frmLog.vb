@@ -4,7 +4,7 @@ Public Class frmLog
         ' This prevents a cross-thread error
         If Me.InvokeRequired Then
             ' Invoke blocks the caller until the UI thread has added msg.
-            Me.Invoke(New VoidCallback(Sub() AddLogMessage(msg)))
+            Me.Invoke(New MethodInvoker(Sub() AddLogMessage(msg)))
         Else
             txtMessages.AppendText(msg)
             txtMessages.AppendText(Environment.NewLine)
@@ -12,5 +12,3 @@ Public Class frmLog
     End Sub
 
 End Class
-
-Delegate Sub VoidCallback()
