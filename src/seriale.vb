@@ -242,7 +242,7 @@ Public Class Seriale
         Dim f As Byte
         Dim i As Integer
         Dim mfl As Integer
-        Dim addrByte As Byte
+        Dim byteCount As Byte
         i = 0
         Dim nheader As Integer = 0
         'search header
@@ -278,8 +278,8 @@ Public Class Seriale
         End If
         ' The byte at delimiter + addrSize + 2 is a length. With four FF bytes, a delimiter at 4
         ' with bit 7 clear and a length of 2 at 7, mfl is 10, so at least 11 bytes are needed.
-        addrByte = rbuf(i)
-        mfl = i + addrByte + 1
+        byteCount = rbuf(i)
+        mfl = i + byteCount + 1
         If l <= mfl Then
             Return False
         End If
