@@ -4,8 +4,8 @@ Public Class Seriale
 
     Private Shared _port As New IO.Ports.SerialPort
     Private Shared _called As Boolean = False
-    Private Shared _timeOut1 As Integer = 100
-    Private Shared _timeOut2 As Integer = 50
+    Private Shared _replyTimeOut As Integer = 100
+    Private Shared _readTimeOut As Integer = 50
     Private Shared _formlog As frmLog = Nothing
     Private Shared _logEnabled As Boolean = False
 
@@ -25,11 +25,11 @@ Public Class Seriale
             _port.ReadBufferSize = 8192
             _port.DataBits = 8
             _port.Handshake = IO.Ports.Handshake.None
-            ' _timeOut1 is the total wait for a reply in ms, and _timeOut2 is the per-read
+            ' _replyTimeOut is the total wait for a reply in ms, and _readTimeOut is the per-read
             ' timeout.
-            _timeOut1 = 100
-            _timeOut2 = 50
-            _port.ReadTimeout = _timeOut2
+            _replyTimeOut = 100
+            _readTimeOut = 50
+            _port.ReadTimeout = _readTimeOut
             _port.Open()
             AddLogMessage("CT/FT port Open")
             Return 0
@@ -51,9 +51,9 @@ Public Class Seriale
             _port.ReadBufferSize = 8192
             _port.DataBits = 8
             _port.Handshake = IO.Ports.Handshake.None
-            _timeOut1 = 100
-            _timeOut2 = 50
-            _port.ReadTimeout = _timeOut2
+            _replyTimeOut = 100
+            _readTimeOut = 50
+            _port.ReadTimeout = _readTimeOut
             _port.Open()
             AddLogMessage("qt port Open")
             Return 0
@@ -78,9 +78,9 @@ Public Class Seriale
             _port.RtsEnable = True
             _port.DtrEnable = True
             ' The slower 1200-baud link gets a 2000 ms reply budget and a 200 ms read timeout.
-            _timeOut1 = 2000
-            _timeOut2 = 200
-            _port.ReadTimeout = _timeOut2
+            _replyTimeOut = 2000
+            _readTimeOut = 200
+            _port.ReadTimeout = _readTimeOut
             _port.WriteTimeout = 1000
             _port.Open()
             Return 0
@@ -94,9 +94,9 @@ Public Class Seriale
             _port.Handshake = IO.Ports.Handshake.None
             _port.RtsEnable = True
             _port.DtrEnable = True
-            _timeOut1 = 2000
-            _timeOut2 = 200
-            _port.ReadTimeout = _timeOut2
+            _replyTimeOut = 2000
+            _readTimeOut = 200
+            _port.ReadTimeout = _readTimeOut
             _port.WriteTimeout = 1000
             Try
                 _port.Open()
@@ -141,7 +141,7 @@ Public Class Seriale
             stopwatch.Start()
             Dim ms = stopwatch.ElapsedMilliseconds()
             found = False
-            While (bytespos < maxlenrxBuf And Not found And ms < _timeOut1)
+            While (bytespos < maxlenrxBuf And Not found And ms < _replyTimeOut)
                 Dim nByte As Integer = _port.BytesToRead
                 If nByte > 0 And nByte + bytespos <= maxlenrxBuf Then
                     bytesread = _port.Read(rxBuf, posaddr, nByte)
@@ -200,9 +200,9 @@ Public Class Seriale
             stopwatch.Start()
             Dim ms = stopwatch.ElapsedMilliseconds()
             found = False
-            ' The loop ends on a complete frame, when maxlenrxBuf is reached, or after _timeOut1
+            ' The loop ends on a complete frame, when maxlenrxBuf is reached, or after _replyTimeOut
             ' ms. A timeout still returns 0, so callers must check lenrxBuf.
-            While (bytespos < maxlenrxBuf And Not found And ms < _timeOut1)
+            While (bytespos < maxlenrxBuf And Not found And ms < _replyTimeOut)
                 Dim nByte As Integer = _port.BytesToRead
                 ' A chunk is read only if all of it fits within maxlenrxBuf. Otherwise it stays
                 ' pending until the timeout.
@@ -308,7 +308,7 @@ Public Class Seriale
 
     ''' <summary>
     ''' Bytes before '$' are discarded. The reply is returned from '$' through '#' inclusive, and a
-    ''' single stopwatch bounds both phases by _timeOut1.
+    ''' single stopwatch bounds both phases by _replyTimeOut.
     ''' </summary>
     Public Shared Function ESendReceiveQT3(ByVal WriteString As String, ByRef ReadString As String) As Integer
         Dim ReadByte As String
@@ -322,7 +322,7 @@ Public Class Seriale
 
         found = False
         While (Not found)
-            ' ReadByte waits at most ReadTimeout (_timeOut2) and throws if nothing arrives, which
+            ' ReadByte waits at most ReadTimeout (_readTimeOut) and throws if nothing arrives, which
             ' counts as no byte. The elapsed time is checked after each wait.
             Try
                 ReadByte = Chr(_port.ReadByte())
@@ -331,7 +331,7 @@ Public Class Seriale
             End Try
             found = (ReadByte = "$")
             ms = stopwatch.ElapsedMilliseconds
-            If (ms > _timeOut1) Then
+            If (ms > _replyTimeOut) Then
                 AddLogMessage("timeout 1")
                 Return 1
             End If
@@ -347,7 +347,7 @@ Public Class Seriale
             ReadString = ReadString & ReadByte
             found = (ReadByte = "#")
             ms = stopwatch.ElapsedMilliseconds
-            If (ms > _timeOut1) Then
+            If (ms > _replyTimeOut) Then
                 AddLogMessage("timeout 2")
                 Return 2
             End If
